@@ -501,7 +501,7 @@ Module R320Loader
                 Return True
             End If
             ConflList = EwfMgrGetProtectedVolumeConfig(hDevice)
-            If ConflList.ToInt32 = 0 Then
+            If ConflList = IntPtr.Zero Then
                 ReturnCode = EwfMgrClose(hDevice)
                 Return True
             End If

@@ -1,0 +1,29 @@
+Imports System.IO
+Imports Microsoft.VisualBasic.FileIO
+
+' A fresh stand-in unit in a folder of its own, made as the start command makes one; the stand-ins of the test
+' process (R320Loader's functions run in it) and of each boot play this unit.
+Public Class Unit
+    Public Shared ReadOnly Repo As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ".."))
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "r320-unit-" & Guid.NewGuid.ToString("N"))
+
+    Public Sub New()
+        FileSystem.CopyDirectory(Path.Combine(Repo, "stubs", "unit"), Folder)
+        Directory.CreateDirectory(Path.Combine(Folder, "C"))
+        Directory.CreateDirectory(Path.Combine(Folder, "D"))
+        Environment.SetEnvironmentVariable("R320_UNIT", Folder)
+    End Sub
+
+    ' A file of the unit: "C/DORVONIA/..." on its drives, "state/..." of its Windows.
+    Public Property Text(name As String) As String
+        Get
+            Dim file = Path.Combine(Folder, name)
+            Return If(IO.File.Exists(file), IO.File.ReadAllText(file), Nothing)
+        End Get
+        Set(value As String)
+            Dim file = Path.Combine(Folder, name)
+            Directory.CreateDirectory(Path.GetDirectoryName(file))
+            IO.File.WriteAllText(file, value)
+        End Set
+    End Property
+End Class
