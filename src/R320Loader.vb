@@ -884,7 +884,7 @@ Module R320Loader
                             MsgBox("ChkFW: Create TCP port execption.")
                         End If
                         Dim openTCP502 As Object
-                        openTCP502 = Activator.CreateInstance(Type.GetTypeFromProgID("HNetCfg.FWOpenPort"))
+                        openTCP502 = CreateObject("HNetCfg.FWOpenPort")
                         openTCP502.Scope = 0
                         openTCP502.Enabled = True
                         openTCP502.Protocol = 6
