@@ -14,6 +14,12 @@ Public Class Unit
         Environment.SetEnvironmentVariable("R320_UNIT", Folder)
     End Sub
 
+    ' A program of the unit at name that, run, adds a line "name" to the unit's ran.txt.
+    Public Sub Program(name As String)
+        Text(name) = "#!/bin/sh" & vbLf & "echo '" & name & "' >> ""$R320_UNIT/ran.txt""" & vbLf
+        Process.Start("chmod", "+x " & Path.Combine(Folder, name)).WaitForExit()
+    End Sub
+
     ' A file of the unit: "C/DORVONIA/..." on its drives, "state/..." of its Windows.
     Public Property Text(name As String) As String
         Get

@@ -1,0 +1,1 @@
+ReMapEP.bat
