@@ -317,6 +317,10 @@ Module R320Loader
 
             If (CommitReq Or SvrUpdate Or GuiUpdate) Then
                 'do the re-boot thing
+                frmRebootMsg.ConfigChg = CommitReq
+                frmRebootMsg.SvrUpdate = SvrUpdate
+                frmRebootMsg.GuiUpdate = GuiUpdate
+                frmRebootMsg.Show()
                 If EWFProtected Then
                     DisableEWF()
                     System.Threading.Thread.Sleep(1000)
@@ -668,7 +672,7 @@ Module R320Loader
 
         If sFiles.GetLength(0) > 0 Then
             For i = 0 To sFiles.GetUpperBound(0)
-                sFileShort = Microsoft.VisualBasic.Right$(sFiles(i), Microsoft.VisualBasic.Len(sFiles(i)) - Microsoft.VisualBasic.Len(sSourcePath))
+                sFileShort = Path.GetFileName(sFiles(i))
                 sFileShort = UCase(sFileShort)
                 If InStr(sFileShort, "RUN_ONCE.TXT") < 1 And sFileShort <> "STARTUP.TXT" Then
                     If Strings.Left(sFileShort, 1) = "-" Then
@@ -698,7 +702,7 @@ Module R320Loader
 
         If sDirs.GetLength(0) > 0 Then
             For i = 0 To sDirs.GetUpperBound(0)
-                sDirShort = Microsoft.VisualBasic.Right$(sDirs(i), Microsoft.VisualBasic.Len(sDirs(i)) - Microsoft.VisualBasic.Len(sSourcePath)) + "\"
+                sDirShort = Path.GetFileName(sDirs(i)) + "\"
 
                 'if directory doesn't exist on destination, create it.
                 If Not Directory.Exists(sDestPath + sDirShort) Then

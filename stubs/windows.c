@@ -135,7 +135,6 @@ WRAP1(int, lstat, (const char *path, struct stat *st), st)
 WRAP1(int, stat64, (const char *path, struct stat64 *st), st)
 WRAP1(int, lstat64, (const char *path, struct stat64 *st), st)
 WRAP1(int, access, (const char *path, int mode), mode)
-WRAP1(int, mkdir, (const char *path, mode_t mode), mode)
 WRAP1(int, rmdir, (const char *path))
 WRAP1(int, unlink, (const char *path))
 WRAP1(int, chmod, (const char *path, mode_t mode), mode)
@@ -145,6 +144,19 @@ WRAP1(ssize_t, readlink, (const char *path, char *buf, size_t size), buf, size)
 WRAP1(int, utime, (const char *path, const struct utimbuf *times), times)
 WRAP1(int, utimes, (const char *path, const struct timeval times[2]), times)
 WRAP1(int, execve, (const char *path, char *const argv[], char *const envp[]), argv, envp)
+
+/* Mono takes a drive path for one name, so it leaves its missing folders to Windows, which makes them all. */
+int mkdir(const char *path, mode_t mode) {
+    char b[PATH_MAX];
+    const char *mapped = map(path, b);
+    REAL(mkdir);
+    for (char *sep = mapped == b ? strchr(b + strlen(getenv("R320_UNIT")) + 1, '/') : NULL; sep; sep = strchr(sep + 1, '/')) {
+        *sep = 0;
+        real(b, mode);
+        *sep = '/';
+    }
+    return real(mapped, mode);
+}
 
 int rename(const char *from, const char *to) {
     char a[PATH_MAX], b[PATH_MAX];

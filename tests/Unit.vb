@@ -20,6 +20,19 @@ Public Class Unit
         Process.Start("chmod", "+x " & Path.Combine(Folder, name)).WaitForExit()
     End Sub
 
+    ' Boots the unit once with the start command, on the tests' display or, with display "", on none; answers what
+    ' the unit printed.
+    Public Function Boot(Optional display As String = Nothing) As String
+        Dim start As New ProcessStartInfo("env", $"DISPLAY={If(display, Environment.GetEnvironmentVariable("TEST_DISPLAY"))} timeout 120 bash ""{Path.Combine(Repo, "r320")}"" boot ""{Folder}""") With {
+            .UseShellExecute = False, .RedirectStandardError = True}
+        Using booted = Process.Start(start)
+            Dim printed = booted.StandardError.ReadToEnd()
+            booted.WaitForExit()
+            Xunit.Assert.NotEqual(124, booted.ExitCode)
+            Return printed
+        End Using
+    End Function
+
     ' A file of the unit: "C/DORVONIA/..." on its drives, "state/..." of its Windows.
     Public Property Text(name As String) As String
         Get
