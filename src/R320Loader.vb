@@ -321,6 +321,7 @@ Module R320Loader
                 frmRebootMsg.SvrUpdate = SvrUpdate
                 frmRebootMsg.GuiUpdate = GuiUpdate
                 frmRebootMsg.Show()
+                System.Windows.Forms.Application.DoEvents()
                 If EWFProtected Then
                     DisableEWF()
                     System.Threading.Thread.Sleep(1000)

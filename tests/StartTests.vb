@@ -32,7 +32,7 @@ Public Class StartTests
     <Fact>
     Public Sub EmptySvrStartupShowsABoxAndStartsNoServer()
         Unit.Text("C/DORVONIA/R320SVR/SvrStartup.txt") = ""
-        Using closer = Process.Start("env", $"DISPLAY={Environment.GetEnvironmentVariable("TEST_DISPLAY")} timeout 60 xdotool search --sync --name ^R320Loader$ key Return")
+        Using closer = Unit.Xdotool("search --sync --name ^R320Loader$ key Return")
             Unit.Boot()
             closer.WaitForExit()
             Assert.Equal(0, closer.ExitCode)

@@ -33,6 +33,11 @@ Public Class Unit
         End Using
     End Function
 
+    ' Starts xdotool with these arguments on the tests' display, for at most a minute.
+    Public Shared Function Xdotool(arguments As String) As Process
+        Return Process.Start("env", $"DISPLAY={Environment.GetEnvironmentVariable("TEST_DISPLAY")} timeout 60 xdotool {arguments}")
+    End Function
+
     ' A file of the unit: "C/DORVONIA/..." on its drives, "state/..." of its Windows.
     Public Property Text(name As String) As String
         Get

@@ -20,7 +20,11 @@ Public Class UpdateTests
         Unit.Text("D/SVRUPDATE/DRIVE_C/SVR.TXT") = "new"
         Unit.Program("C/DORVONIA/R320SVR/RegServer.exe")
         Unit.Text("C/DORVONIA/R320SVR/DANSrvNet4.exe") = ""
-        Unit.Boot()
+        Using notice = Unit.Xdotool("search --sync --onlyvisible --name ""^R320 Loader$""")
+            Unit.Boot()
+            notice.WaitForExit()
+            Assert.Equal(0, notice.ExitCode)
+        End Using
 
         Assert.Equal({"new", "new", Nothing, Nothing, Nothing, Nothing},
                      {"C/DORVONIA/R320GUI/NEW.TXT", "D/NEWD.TXT", "C/OLD.TXT", "C/RUN_ONCE.TXT", "C/STARTUP.TXT", "C/SVR.TXT"}.Select(Function(name) Unit.Text(name)))
