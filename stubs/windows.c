@@ -60,8 +60,6 @@ static void note(const char *format, ...) {
 
 /* ---- paths: drive and share paths land in the unit folder, each name matched as Windows does ---- */
 
-static const char *map(const char *path, char *out);
-
 /* The path of share SHARE, from the unit's list of shares (lines "NAME<tab>PATH"). */
 static int share_path(const char *share, size_t length, char *path) {
     char file[PATH_MAX], line[PATH_MAX];
@@ -121,9 +119,7 @@ static const char *map(const char *path, char *out) {
                 strncasecmp(name, host, shared - host) || !share_path(shared + 1, length, share)) continue;
             strncat(share, "\\", PATH_MAX - strlen(share) - 1);
             strncat(share, shared + 1 + length, PATH_MAX - strlen(share) - 1);
-            char drive_path[PATH_MAX];
-            strcpy(drive_path, share);
-            return map(drive_path, out) == drive_path ? path : out;
+            return map(share, out) == share ? path : out;
         }
     }
     return path;
