@@ -184,6 +184,7 @@ Module R320Loader
             Try
                 Dim nics() As NetworkInterface = NetworkInterface.GetAllNetworkInterfaces
                 For Each NIC In nics
+                    If NIC.NetworkInterfaceType = NetworkInterfaceType.Loopback Or NIC.NetworkInterfaceType = NetworkInterfaceType.Tunnel Then Continue For
                     PhysAddr = NIC.GetPhysicalAddress
                     MacAddr = PhysAddr.ToString
                     If Len(MacAddr) <= 12 Then Exit For
@@ -285,12 +286,13 @@ Module R320Loader
                 MsgBox("Client update check done.")
             End If
 
+            Dim Fail As Boolean = False
             If GuiUpdate And Not EWFProtected Then
-                Dim Fail As Boolean = False
                 Try
                     CopyFiles(GUIUpdateFolder)
                 Catch e As Exception
                     Fail = True
+                    MsgBox(e.ToString)
                 End Try
             End If
 
@@ -303,11 +305,11 @@ Module R320Loader
             End If
 
             If SvrUpdate And Not EWFProtected Then
-                Dim Fail As Boolean = False
                 Try
                     CopyFiles(SvrUpdateFolder)
                 Catch e As Exception
                     Fail = True
+                    MsgBox(e.ToString)
                 End Try
             End If
 
@@ -347,7 +349,7 @@ Module R320Loader
 
                     'delete update folders
                     Try
-                        If Directory.Exists(SvrUpdateFolder) Then
+                        If Directory.Exists(SvrUpdateFolder) And Not GuiUpdate And Not Fail Then
                             My.Computer.FileSystem.DeleteDirectory(SvrUpdateFolder, FileIO.DeleteDirectoryOption.DeleteAllContents)
                         End If
                         My.Computer.FileSystem.CreateDirectory(SvrUpdateFolder)
@@ -358,7 +360,7 @@ Module R320Loader
                     End Try
 
                     Try
-                        If Directory.Exists(GUIUpdateFolder) Then
+                        If Directory.Exists(GUIUpdateFolder) And Not Fail Then
                             My.Computer.FileSystem.DeleteDirectory(GUIUpdateFolder, FileIO.DeleteDirectoryOption.DeleteAllContents)
                         End If
                         My.Computer.FileSystem.CreateDirectory(GUIUpdateFolder)
@@ -436,9 +438,7 @@ Module R320Loader
             End If
             End
         Catch e As Exception
-            If Debug Then
-                MsgBox(e.ToString)
-            End If
+            MsgBox(e.ToString)
         End Try
     End Sub
 
@@ -733,6 +733,7 @@ Module R320Loader
                             End If
                         End If
                     End While
+                    sr.Close()
                 End If
             End If
             If DemandStart Then
@@ -1030,7 +1031,7 @@ Module R320Loader
         Try
             'read device description
             Shell("RdEPName.bat", AppWinStyle.Hide, True)
-            Dim sr As New System.IO.StreamReader("D:\" & ACTIVEDIR & "EPConfig.txt")
+            Dim sr As System.IO.StreamReader = If(File.Exists("D:\" & ACTIVEDIR & "EPConfig.txt"), New System.IO.StreamReader("D:\" & ACTIVEDIR & "EPConfig.txt"), Nothing)
             If Not sr Is Nothing Then
                 While sr.EndOfStream = False
                     DeviceLine = sr.ReadLine
@@ -1067,6 +1068,7 @@ Module R320Loader
                         NumReqPorts = NumReqPorts + 1
                     End If
                 End While
+                sr.Close()
                 If DeviceName <> "" And (NumReqPorts < 4 Or (NumReqPorts < 8 And Port5Used)) Then
                     If Not EWFOn Then
                         'need to run reconfig file.

@@ -30,17 +30,31 @@ Public Class UpdateTests
                      {"C/DORVONIA/R320GUI/NEW.TXT", "D/NEWD.TXT", "C/OLD.TXT", "C/RUN_ONCE.TXT", "C/STARTUP.TXT", "C/SVR.TXT"}.Select(Function(name) Unit.Text(name)))
         Assert.Equal("C/DORVONIA/R320SVR/RegServer.exe" & vbLf, Unit.Text("ran.txt"))
         Assert.Empty(IO.Directory.GetFileSystemEntries(IO.Path.Combine(Unit.Folder, "D/GUIUPDATE")))
-        Assert.Empty(IO.Directory.GetFileSystemEntries(IO.Path.Combine(Unit.Folder, "D/SVRUPDATE")))
-        Dim mac = NetworkInterface.GetAllNetworkInterfaces()(0).GetPhysicalAddress().ToString()
+        Assert.Equal("new", Unit.Text("D/SVRUPDATE/DRIVE_C/SVR.TXT"))
+        Dim mac = NetworkInterface.GetAllNetworkInterfaces().FirstOrDefault(Function(nic) nic.NetworkInterfaceType <> NetworkInterfaceType.Loopback AndAlso
+            nic.NetworkInterfaceType <> NetworkInterfaceType.Tunnel)?.GetPhysicalAddress().ToString()
         Assert.Equal(If(mac = "", "32012345678", "320" & Left(mac, 12)) & vbLf, Unit.Text("state/name"))
         Assert.Equal("SVRUPDATE" & vbTab & "D:\SVRUPDATE" & vbLf & "ACTIVE" & vbTab & "D:\Active" & vbLf, Unit.Text("state/shares"))
         Assert.Equal("ENABLED" & vbLf, Unit.Text("state/ewf"))
         Assert.EndsWith("EWF ENABLED at the next boot" & vbLf & "reboot" & vbLf, Unit.Text("state/log"))
 
         Unit.Text("state/ewf") = "DISABLED"
-        Unit.Text("D/SVRUPDATE/DRIVE_C/SVR.TXT") = "new"
         Unit.Boot()
         Assert.Equal("new", Unit.Text("C/SVR.TXT"))
+        Assert.Empty(IO.Directory.GetFileSystemEntries(IO.Path.Combine(Unit.Folder, "D/SVRUPDATE")))
+    End Sub
+
+    <Fact>
+    Public Sub AFailedCopyShowsTheErrorAndKeepsThePackage()
+        Unit.Text("D/GUIUPDATE/DRIVE_C/BAD/NEW.TXT") = "new"
+        Unit.Text("C/BAD") = "a file where the package has a folder"
+        Using closer = Unit.Xdotool("search --sync --name ^R320Loader$ key Return")
+            Unit.Boot()
+            closer.WaitForExit()
+            Assert.Equal(0, closer.ExitCode)
+        End Using
+        Assert.Equal("new", Unit.Text("D/GUIUPDATE/DRIVE_C/BAD/NEW.TXT"))
+        Assert.EndsWith("reboot" & vbLf, Unit.Text("state/log"))
     End Sub
 
     <Fact>
