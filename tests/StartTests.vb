@@ -32,11 +32,7 @@ Public Class StartTests
     <Fact>
     Public Sub EmptySvrStartupShowsABoxAndStartsNoServer()
         Unit.Text("C/DORVONIA/R320SVR/SvrStartup.txt") = ""
-        Using closer = Unit.Xdotool("search --sync --name ^R320Loader$ key Return")
-            Unit.Boot()
-            closer.WaitForExit()
-            Assert.Equal(0, closer.ExitCode)
-        End Using
+        Unit.BootThroughABox()
         Assert.Equal(Gui & vbLf, Unit.Text("ran.txt"))
     End Sub
 End Class

@@ -33,6 +33,15 @@ Public Class Unit
         End Using
     End Function
 
+    ' Boots the unit once on the tests' display, where it must show a message box, and answers the box with Return.
+    Public Sub BootThroughABox()
+        Using closer = Xdotool("search --sync --name ^R320Loader$ key Return")
+            Boot()
+            closer.WaitForExit()
+            Xunit.Assert.Equal(0, closer.ExitCode)
+        End Using
+    End Sub
+
     ' Starts xdotool with these arguments on the tests' display, for at most a minute.
     Public Shared Function Xdotool(arguments As String) As Process
         Return Process.Start("env", $"DISPLAY={Environment.GetEnvironmentVariable("TEST_DISPLAY")} timeout 60 xdotool {arguments}")

@@ -48,11 +48,7 @@ Public Class UpdateTests
     Public Sub AFailedCopyShowsTheErrorAndKeepsThePackage()
         Unit.Text("D/GUIUPDATE/DRIVE_C/BAD/NEW.TXT") = "new"
         Unit.Text("C/BAD") = "a file where the package has a folder"
-        Using closer = Unit.Xdotool("search --sync --name ^R320Loader$ key Return")
-            Unit.Boot()
-            closer.WaitForExit()
-            Assert.Equal(0, closer.ExitCode)
-        End Using
+        Unit.BootThroughABox()
         Assert.Equal("new", Unit.Text("D/GUIUPDATE/DRIVE_C/BAD/NEW.TXT"))
         Assert.EndsWith("reboot" & vbLf, Unit.Text("state/log"))
     End Sub
