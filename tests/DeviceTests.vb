@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Issue 4: the VNC, Edgeport and IP change checks through the unit's batch files (stand-ins).
+' The VNC, Edgeport and IP change checks through the unit's batch files (stand-ins).
 Public Class DeviceTests
     Private ReadOnly Unit As New Unit
 

@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Issue 3: CheckFirewallExceptions on the stand-in firewall and IIS of a unit that holds the R320 programs.
+' CheckFirewallExceptions on the stand-in firewall and IIS of a unit that holds the R320 programs.
 Public Class FirewallTests
     Private Const IisConfig = "C/Windows/System32/inetsrv/config/applicationHost.config"
     Private ReadOnly Unit As New Unit

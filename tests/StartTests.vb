@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Issue 6: the normal start of the R320 programs, through R320Loader.exe and the start command, on a unit that holds
+' The normal start of the R320 programs, through R320Loader.exe and the start command, on a unit that holds
 ' the R320 software and is through its first boot (protected, with nothing to change).
 Public Class StartTests
     Private Const Server = "C/DORVONIA/R320SVR/BF315SVR.EXE", Gui = "C/DORVONIA/R320GUI/R320.EXE"

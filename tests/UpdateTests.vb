@@ -1,7 +1,7 @@
 Imports System.Net.NetworkInformation
 Imports Xunit
 
-' Issue 5: boots that apply an update package, commit and reboot, through R320Loader.exe and the start command.
+' Boots that apply an update package, commit and reboot, through R320Loader.exe and the start command.
 Public Class UpdateTests
     Private ReadOnly Unit As New Unit
 

@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Issue 2: the EWF state and the reboot, through R320Loader's own functions on a stand-in unit.
+' The EWF state and the reboot, through R320Loader's own functions on a stand-in unit.
 Public Class WindowsTests
     Private ReadOnly Unit As New Unit
 
