@@ -501,7 +501,7 @@ Module R320Loader
             VolumeXX = "\\.\C:"
             BuildUnicodeArray(VolumeXX, EWFConfigBuff)
             hDevice = EwfMgrOpenProtected(EWFConfigBuff)
-            If hDevice = -1 Then
+            If hDevice = INVALID_HANDLE_VALUE Then
                 MsgBox("In RPCLoader EwfMgrOpenProtected returned an invalid handle.")
                 Return True
             End If
@@ -532,7 +532,7 @@ Module R320Loader
             VolumeXX = "\\.\C:"
             BuildUnicodeArray(VolumeXX, EWFConfigBuff)
             hDevice = EwfMgrOpenProtected(EWFConfigBuff)
-            If hDevice = -1 Then
+            If hDevice = INVALID_HANDLE_VALUE Then
                 MsgBox("EwfMgrOpenProtected failed - make sure volume exists.")
                 Return False
             End If
@@ -563,7 +563,7 @@ Module R320Loader
             VolumeXX = "\\.\C:"
             BuildUnicodeArray(VolumeXX, EWFConfigBuff)
             hDevice = EwfMgrOpenProtected(EWFConfigBuff)
-            If hDevice = -1 Then
+            If hDevice = INVALID_HANDLE_VALUE Then
                 MsgBox("EwfMgrOpenProtected failed - make sure volume exists.")
                 Return False
             End If
