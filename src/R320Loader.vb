@@ -418,7 +418,7 @@ Module R320Loader
             If Debug Then
                 MsgBox("Before start gui.")
             End If
-            If isMonotorConnected() Then
+            If isMonitorConnected() Then
                 If System.IO.File.Exists(GUIFolder & "GuiStartup.txt") = True Then
                     Dim sr As New System.IO.StreamReader(GUIFolder & "GuiStartup.txt")
                     Dim StrtFile As String = sr.ReadLine
@@ -467,7 +467,7 @@ Module R320Loader
 
     End Function
 
-    Private Function isMonotorConnected() As Boolean
+    Private Function isMonitorConnected() As Boolean
         Try
             Dim strQuery As String = "select * from WmiMonitorBasicDisplayParams"
             Dim Results As Management.ManagementObjectCollection
