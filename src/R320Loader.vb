@@ -491,26 +491,26 @@ Module R320Loader
     End Function
 
     Public Function IsEWFEnabled() As Boolean
-        Dim VolumeXX As String
+        Dim VolumeName As String
         Dim hDevice As Integer
         Dim EWFConfig(4) As Integer
-        Dim EWFConfigBuff(40) As Byte
+        Dim VolumeBuff(40) As Byte
         Dim ReturnCode As Boolean
-        Dim ConflList As IntPtr
+        Dim VolumeConfig As IntPtr
         Try
-            VolumeXX = "\\.\C:"
-            BuildUnicodeArray(VolumeXX, EWFConfigBuff)
-            hDevice = EwfMgrOpenProtected(EWFConfigBuff)
+            VolumeName = "\\.\C:"
+            BuildUnicodeArray(VolumeName, VolumeBuff)
+            hDevice = EwfMgrOpenProtected(VolumeBuff)
             If hDevice = INVALID_HANDLE_VALUE Then
                 MsgBox("In RPCLoader EwfMgrOpenProtected returned an invalid handle.")
                 Return True
             End If
-            ConflList = EwfMgrGetProtectedVolumeConfig(hDevice)
-            If ConflList = IntPtr.Zero Then
+            VolumeConfig = EwfMgrGetProtectedVolumeConfig(hDevice)
+            If VolumeConfig = IntPtr.Zero Then
                 ReturnCode = EwfMgrClose(hDevice)
                 Return True
             End If
-            Runtime.InteropServices.Marshal.Copy(ConflList, EWFConfig, 0, 2)
+            Runtime.InteropServices.Marshal.Copy(VolumeConfig, EWFConfig, 0, 2)
             If EWFConfig(1) = 0 Then
                 ReturnCode = EwfMgrClose(hDevice)
                 Return True
@@ -524,14 +524,14 @@ Module R320Loader
     End Function
 
     Private Function EnableEWF() As Boolean
-        Dim VolumeXX As String
+        Dim VolumeName As String
         Dim hDevice As Integer
-        Dim EWFConfigBuff(40) As Byte
+        Dim VolumeBuff(40) As Byte
         Dim ReturnCode As Boolean
         Try
-            VolumeXX = "\\.\C:"
-            BuildUnicodeArray(VolumeXX, EWFConfigBuff)
-            hDevice = EwfMgrOpenProtected(EWFConfigBuff)
+            VolumeName = "\\.\C:"
+            BuildUnicodeArray(VolumeName, VolumeBuff)
+            hDevice = EwfMgrOpenProtected(VolumeBuff)
             If hDevice = INVALID_HANDLE_VALUE Then
                 MsgBox("EwfMgrOpenProtected failed - make sure volume exists.")
                 Return False
@@ -555,14 +555,14 @@ Module R320Loader
     End Function
 
     Private Function DisableEWF() As Boolean
-        Dim VolumeXX As String
+        Dim VolumeName As String
         Dim hDevice As Integer
-        Dim EWFConfigBuff(40) As Byte
+        Dim VolumeBuff(40) As Byte
         Dim ReturnCode As Boolean
         Try
-            VolumeXX = "\\.\C:"
-            BuildUnicodeArray(VolumeXX, EWFConfigBuff)
-            hDevice = EwfMgrOpenProtected(EWFConfigBuff)
+            VolumeName = "\\.\C:"
+            BuildUnicodeArray(VolumeName, VolumeBuff)
+            hDevice = EwfMgrOpenProtected(VolumeBuff)
             If hDevice = INVALID_HANDLE_VALUE Then
                 MsgBox("EwfMgrOpenProtected failed - make sure volume exists.")
                 Return False
