@@ -761,7 +761,6 @@ Module R320Loader
         Dim firewallProfile As Object
         Dim SomeApp As Object
         Dim i As Integer
-        Dim CleanupNeeded As Integer
 
         Dim firewallManager As Object = CreateObject("HNetCfg.FwMgr")
         firewallProfile = firewallManager.LocalPolicy.CurrentProfile
@@ -772,10 +771,7 @@ Module R320Loader
 
             'Test for R320SVR exempt application
             i = 0
-            CleanupNeeded = 0
-            Dim Cnt As Integer
             Try
-                Cnt = firewallProfile.AuthorizedApplications.Count
                 For Each SomeApp In firewallProfile.AuthorizedApplications
                     Dim appName As String
                     appName = SomeApp.Name
