@@ -405,7 +405,7 @@ Module R320Loader
                     MsgBox("SvrStartup.txt file is corrupt.")
                 Else
                     Try
-                        Shell(ServerFolder & StrtFile & "", AppWinStyle.NormalFocus, False)
+                        Shell(ServerFolder & StrtFile, AppWinStyle.NormalFocus, False)
                     Catch ex As Exception
                         MsgBox(ex.ToString)
                     End Try
@@ -427,7 +427,7 @@ Module R320Loader
                         MsgBox("GuiStartup.txt is corrupt.")
                     Else
                         Try
-                            Shell(GUIFolder & StrtFile & "", AppWinStyle.NormalFocus, False)
+                            Shell(GUIFolder & StrtFile, AppWinStyle.NormalFocus, False)
                         Catch ex As Exception
                             MsgBox(ex.ToString)
                         End Try
