@@ -272,7 +272,7 @@ typedef struct {
     uint16_t *netname; uint32_t type; uint16_t *remark; uint32_t permissions, max_uses, current_uses;
     uint16_t *path, *passwd;
 } SHARE_INFO_2;
-enum { ERROR_INVALID_LEVEL = 124, NERR_DuplicateShare = 2118 };
+enum { ERROR_ACCESS_DENIED = 5, ERROR_INVALID_LEVEL = 124, NERR_DuplicateShare = 2118 };
 
 static void narrow(const uint16_t *wide, char *out, size_t size) {
     size_t i = 0;
@@ -287,7 +287,7 @@ int NetShareAdd(const uint16_t *server, int level, const SHARE_INFO_2 *info, int
     narrow(info->path, path, sizeof path);
     if (share_path(name, strlen(name), existing)) return NERR_DuplicateShare;
     FILE *f = state_file("shares", file) ? fopen(file, "a") : NULL;
-    if (!f) return 5;
+    if (!f) return ERROR_ACCESS_DENIED;
     fprintf(f, "%s\t%s\n", name, path);
     fclose(f);
     note("share %s of %s", name, path);
